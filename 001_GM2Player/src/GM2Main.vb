@@ -39,6 +39,8 @@ Module GM2Main
 
 
     Public Declare Function GetDeviceCaps Lib "gdi32" (ByVal hDC As IntPtr, ByVal nIndex As Integer) As Integer
+    Public Const PLANES As Integer = 14
+    Public Const BITSPIXEL As Integer = 12
 
     Public CurrentCommand As Object
     Public ProgramCounter As Integer    ' Variabili utilizzate per controllare il flusso del
@@ -71,7 +73,7 @@ Module GM2Main
     ' l'analisi del programma
     Public Sub ProfileAction(ByVal cmd As Object)
         OutObject = Output.OutputPicture
-        RunMode = tagRunMode.RUN_PROFILE
+        RunMode = tagRunMode.Profile
 
         If (TypeOf cmd Is actImage) Then
             If ProgramStatus.PreloadImages Then
@@ -109,11 +111,11 @@ Module GM2Main
             .Dispose()
         End With
 
-        ErrorCurrent = err.NO_ERROR
+        ErrorCurrent = err.NONE
         ErrorParm = ""
         FlagBreak = False
         OutObject = ret
-        RunMode = tagRunMode.RUN_PREPARE
+        RunMode = tagRunMode.Test
         GotoLabel = Nothing
 
         If Not sel_action Is Nothing Then
@@ -124,7 +126,7 @@ Module GM2Main
                     .Exec()
                 End With
 
-                If ErrorCurrent <> err.NO_ERROR Then
+                If ErrorCurrent <> err.NONE Then
                     HandleError(act)
                     Exit For
                 End If
@@ -185,7 +187,7 @@ Module GM2Main
 
         System.Windows.Forms.Application.DoEvents()
         OutObject = Output.OutputPicture
-        RunMode = tagRunMode.RUN_NORMAL
+        RunMode = tagRunMode.Run
         ProgramNextActionT = Long.MaxValue
         img.Exec()
         FlagStopped = False
@@ -245,7 +247,7 @@ Module GM2Main
             ElseIf PressedButton <> 0 Then
                 MsgBox("Premuto il bottone " _
                        & Format(PressedButton, "###0") _
-                       & " associato" & vbCrLf & "all'etichetta " & btn.Buttons.Item(PressedButton).LabelName, _
+                       & " associato" & vbCrLf & "all'etichetta " & btn.Buttons.Item(PressedButton - 1).LabelName, _
                        MsgBoxStyle.Information, "Attenzione")
             Else
                 MsgBox("Timeout associato all'etichetta" _
@@ -361,7 +363,7 @@ Module GM2Main
             ' i soli comandi in cui non è abilitato il playback.
             ' I comandi abilitati vengono aggiunti all'array ad ogni repeat
             ' in PRepareForPlaying
-            If ProfileMode = tagRunMode.RUN_NORMAL Then
+            If ProfileMode = tagRunMode.Run Then
                 init_play_actions(start_action)
             End If
 
@@ -375,7 +377,7 @@ Module GM2Main
 
             ' Assegna alle variabili d'errore globali il valore utilizzato da
             ' tutto il programma per indicare l'assenza di anomalie da gestire
-            ErrorCurrent = err.NO_ERROR
+            ErrorCurrent = err.NONE
             ErrorParm = ""
             FlagBreak = False
             ret = False
@@ -403,7 +405,7 @@ Module GM2Main
                 PlayActionsThread.Start()
             End If
 
-            If ErrorCurrent = err.NO_ERROR Then
+            If ErrorCurrent = err.NONE Then
                 For ProgramCounter = start_action To ProgramStatus.Program.Count - 1
                     act = ProgramStatus.Program.GetByIndex(ProgramCounter)
 
@@ -443,10 +445,10 @@ Module GM2Main
                         ' di errore e di chiamaree un "Goto"
                         CType(act, Object).Exec()
 
-                        If ErrorCurrent <> err.NO_ERROR Then
+                        If ErrorCurrent <> err.NONE Then
                             PlayActionsThreadStop = True
-                            If ErrorCurrent = err.ERR_ACT_ESEGUI_PROFILE Then
-                                If ProfileMode <> tagRunMode.RUN_NORMAL Then
+                            If ErrorCurrent = err.CHANGEPROGRAM Then
+                                If ProfileMode <> tagRunMode.Run Then
                                     Exit For
                                 Else
                                     If Not PlayActionsThread Is Nothing Then
@@ -469,7 +471,7 @@ Module GM2Main
                                     free_all_images()
                                     last_act = act
                                     If Not LoadProgram(last_act.Filename, True) Then
-                                        ErrorCurrent = err.ERR_FILE_OPEN
+                                        ErrorCurrent = err.BADFILE
                                         HandleError(act)
                                         Exit For
                                     End If
@@ -533,8 +535,8 @@ Module GM2Main
             start_action = 0
         Loop While ret
 
-        If RunMode = tagRunMode.RUN_FILMSTRIP Then filmstrip_add()
-        If RunMode = tagRunMode.RUN_SAVEFILMSTRIP Then filmstrip_save()
+        If RunMode = tagRunMode.FilmstripProfile Then filmstrip_add()
+        If RunMode = tagRunMode.FilmstripSave Then filmstrip_save()
         Curtain.Hide()
         ShowCursor()
         Output.OutputPicture.Cursor = CurCur
@@ -556,17 +558,17 @@ Module GM2Main
         End If
 
         Select Case ErrorCurrent
-            Case err.ERR_FILE_OPEN
+            Case err.BADFILE
                 MsgBox("Errore di accesso al file: " & vbCrLf & _
                        ErrorParm & whereat, MsgBoxStyle.Critical, "Errore di programma")
-            Case err.ERR_ACT_STOP
+            Case err.BREAK
                 MsgBox("Programma arrestato.", _
                        MsgBoxStyle.Information, "Attenzione")
-            Case err.ERR_GOTO_LABEL
+            Case err.BADLABEL
                 MsgBox("Etichetta non trovata: " & vbCrLf & _
                        ErrorParm & whereat, MsgBoxStyle.Critical, "Errore di programma")
-            Case err.ERR_ACT_ESEGUI_PROFILE
-                If RunMode = tagRunMode.RUN_PREPARE Then
+            Case err.CHANGEPROGRAM
+                If RunMode = tagRunMode.Test Then
                     MsgBox("Istruzione ESEGUI prima dell'immagine selezionata." & vbCrLf & _
                            "L'immagine non verrà visualizzata", MsgBoxStyle.Information, "Attenzione")
                 End If
@@ -764,7 +766,7 @@ Module GM2Main
                                     act = Nothing
                                 Case Else
                                     ShowCursor()
-                                    MsgBox("Comando: " & action & "non supportato.", _
+                                    MsgBox("Comando: " & action & " non supportato.", _
                                            MsgBoxStyle.Information, "Attenzione")
                             End Select
 
@@ -879,6 +881,13 @@ Module GM2Main
 
         PD.Profile.Clear()
     End Sub
+    Public Sub Main(ByVal cmdArgs() As String)
+        Dim freq As Long
+        QueryPerformanceFrequency(freq)
+        QPFFreq = 1000 / freq
+        main_specific(cmdArgs)
+    End Sub
+
     Private Sub main_specific(ByVal cmdArgs() As String)
         Dim fn As String = ""
         If cmdArgs.Length > 0 Then
@@ -904,8 +913,8 @@ Module GM2Main
                             End Try
                         End If
                     End If
-                    fn = ""
                 End If
+                fn = ""
             Next
 
             'finestra di dialogo
@@ -940,7 +949,7 @@ Module GM2Main
                         StartupSoundPath = .SoundPath
                         StartupImagePath = .ImagePath
                     End With
-                    ExecProgram(tagRunMode.RUN_NORMAL, Nothing)
+                    ExecProgram(tagRunMode.Run, Nothing)
                 End If
             Else
                 MsgBox("Errore di caricamento file: " & cmdArgs(0), MsgBoxStyle.Critical, "Errore")
@@ -965,7 +974,6 @@ Module GM2Main
     Public Function CheckScreen() As Boolean
         With Output.CreateGraphics
             Dim hdc As IntPtr
-            hdc = .GetHdc()
             Dim cn As String = "Cyvatec 2.0 Player"
             With ProgramStatus
                 If GetSystemMetrics(SM_CXSCREEN) < .CompositionWidth _
@@ -981,6 +989,7 @@ Module GM2Main
                     End If
                 End If
             End With
+            hdc = .GetHdc()
             If DeviceBitColors(hdc) < 24 Then
                 If MsgBox("La composizione richiede uno schermo a milioni di colori." & vbCrLf & _
                           "La visualizzazione potrebbe non corrispondere a quella attesa" & vbCrLf & _
@@ -997,7 +1006,7 @@ Module GM2Main
         Return True
     End Function
 
-    Public Function DeviceBitColors(ByRef hDC As Integer) As Integer
+    Public Function DeviceBitColors(ByRef hDC As IntPtr) As Integer
         Dim iPlanes As Integer = GetDeviceCaps(hDC, PLANES)
         Dim iBitsPixel As Integer = GetDeviceCaps(hDC, BITSPIXEL)
         Dim iBitsTotal As Integer = iPlanes * iBitsPixel

@@ -97,6 +97,9 @@ Public Module CommonData
         BADLABEL = 3
         CHANGEPROGRAM = 99
     End Enum
+    Public Enum tagAPI_ROP As Integer
+        SRCCOPY = &HCC0020
+    End Enum
     <Serializable()> Public Class ProfileData
         Public SystemGUID As Guid = Guid.Empty
         Public ProgramGUID As Guid = Guid.Empty

@@ -66,8 +66,8 @@ Public Class Filmstrip
         FilmstripFramePeriod = 1000.0 / fps
         FilmstripPrefix = prefix
         FilmstripPath = path
-        ' Ensures a trailing backslash so file names can be appended directly.
-        If Right(FilmstripPath, 1) <> "\" Then FilmstripPath = FilmstripPath & "\"
+        ' Ensures a trailing separator ("\" on Windows) so file names can be appended directly.
+        If Right(FilmstripPath, 1) <> IO.Path.DirectorySeparatorChar Then FilmstripPath = FilmstripPath & IO.Path.DirectorySeparatorChar
         FilmstripFormat = Format_Renamed
         FilmstripQuality = Quality
     End Sub

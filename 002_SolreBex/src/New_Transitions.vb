@@ -149,7 +149,7 @@ End Class
         Dim myDest As Graphics
         myDest = Dest.CreateGraphics()
         If MyBase.trSteps < 2 Then
-            myDest.DrawImage(Source, trX, [trY], Source.Width, Source.Height)
+            myDest.DrawImage(Source, X, Y, Source.Width, Source.Height)
             myDest.Dispose()
             If RunMode = tagRunMode.FilmstripProfile Then Filmstrip.filmstrip_add()
             If RunMode = tagRunMode.FilmstripSave Then Filmstrip.filmstrip_save()

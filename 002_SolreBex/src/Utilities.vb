@@ -52,7 +52,7 @@ Public Class Utilities
     ''' Returns the first element and removes it and its separator from List; text inside
     ''' OpenPar/ClosePar comes back whole. With "a, (b,c), d" the calls return "a", "b,c", then "d".
     ''' </summary>
-    Public Shared Function FirstOfList(ByRef List As String, ByRef Separator As String, ByRef OpenPar As String, ByRef ClosePar As String) As String
+    Public Shared Function FirstOfList(ByRef List As String, Optional ByRef Separator As String = ",", Optional ByRef OpenPar As String = "(", Optional ByRef ClosePar As String = ")") As String
         'ritorna il primo elemento della lista
         'accorciando la lista e tenendo conto di parentesi aperte e chiuse
         'tipiche di strighe composte da elementi diversi

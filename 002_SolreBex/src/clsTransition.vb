@@ -156,6 +156,21 @@ Imports System.Windows.Forms
         Return p >= EndActionTime
     End Function
     '
+    ' - reads "steps, wait or -n, n waits" as objSave writes them
+    '
+    Protected Sub load_steps_wait(ByRef ParmString As String)
+        Dim n As Integer
+        trSteps = CInt(Val(FirstOfList(ParmString, ",", "", "")))
+        n = CInt(Val(FirstOfList(ParmString, ",", "", "")))
+        If n >= 0 Then
+            trWait(0) = n : trWait(1) = n
+        Else
+            For i As Integer = 0 To Math.Abs(n) - 1
+                trWait(i) = CInt(Val(FirstOfList(ParmString, ",", "", "")))
+            Next
+        End If
+    End Sub
+    '
     ' saving
     '
     Public MustOverride Sub objSave(ByRef ff As Integer)
