@@ -18,13 +18,7 @@
 
     Public Overrides Property Filename() As String
         Get
-            If MyBase.Filename = "" Then Return ""
-
-            If ProgramStatus.doFixPath Then
-                Return Utilities.FixPath(MyBase.Filename, ProgramStatus.ImagePath)
-            Else
-                Return MyBase.Filename
-            End If
+            Return fixed_filename(ProgramStatus.ImagePath)
         End Get
         Set(ByVal Value As String)
             MyBase.Filename = Value

@@ -183,6 +183,15 @@ Public Class actNull
         End Set
     End Property
 
+    ''' <summary>
+    ''' The file name as the show finds it: through FixPath against path when doFixPath is set.
+    ''' </summary>
+    Protected Function fixed_filename(ByRef path As String) As String
+        If actFilename = "" Then Return ""
+        If ProgramStatus.doFixPath Then Return Utilities.FixPath(actFilename, path)
+        Return actFilename
+    End Function
+
     Public Overridable ReadOnly Property ActionParmString() As String
         Get
             Return ""
