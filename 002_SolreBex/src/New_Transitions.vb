@@ -145,7 +145,7 @@ End Class
 
     Public Overrides Function Exec(ByRef Dest As PictureBox, ByRef X As Integer, ByRef Y As Integer, ByRef W As Integer, ByRef H As Integer, ByRef Source As System.Drawing.Image, ByVal Delta As Double) As Boolean
         Dim RetVal As Boolean = False
-        Dim trX As Double, [trY] As Double, foo As Double, bar As Double
+        Dim trX As Double, foo As Double, bar As Double
         Dim myDest As Graphics
         myDest = Dest.CreateGraphics()
         If MyBase.trSteps < 2 Then
