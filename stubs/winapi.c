@@ -4,8 +4,7 @@
  *
  * Under Mono an HDC from Graphics.GetHdc() is libgdiplus' GpGraphics and Bitmap.GetHbitmap() hands a
  * GpBitmap, so the GDI calls are done with libgdiplus' flat API: a memory DC holds the bitmap that
- * SelectObject put in it, BitBlt draws from it (and sends the drawing to the X server at once, as
- * GDI would show it), and regions are GDI+ regions.
+ * SelectObject put in it, BitBlt draws from it, and regions are GDI+ regions.
  * A BitBlt whose source is not a memory DC (a window's or a bitmap's DC) cannot read pixels through
  * GDI+, so it leaves its target as it is.
  * SendMessageA answers LB_ERR: Mono's list controls are not Win32 windows.
@@ -42,10 +41,6 @@ int GdipCreatePath(int fillMode, GpPath **p);
 int GdipAddPathEllipseI(GpPath *p, int x, int y, int w, int h);
 int GdipAddPathPolygonI(GpPath *p, const GpPoint *points, int count);
 int GdipDeletePath(GpPath *p);
-void *cairo_get_target(void *cr);
-int cairo_surface_get_type(void *surface);
-void cairo_surface_flush(void *surface);
-Display *cairo_xlib_surface_get_display(void *surface);
 
 #define MEMDC_MAGIC 0x4d454d44
 #define REGION_MAGIC 0x5247494e
@@ -141,23 +136,12 @@ static int unlocked(void **hdc, int (*op)(GpGraphics *, void *), void *arg)
     GdipGetDC(*hdc, hdc);
     return status;
 }
-/* GDI draws at once; Xlib holds small requests in its buffer, so a window's drawing is sent to
-   the X server here. A GpGraphics starts with its backend and its cairo context. */
-static void flush(GpGraphics *g)
-{
-    void *surface = cairo_get_target(((void **)g)[1]);
-    cairo_surface_flush(surface);
-    if (cairo_surface_get_type(surface) == 3 /* CAIRO_SURFACE_TYPE_XLIB */)
-        XFlush(cairo_xlib_surface_get_display(surface));
-}
 typedef struct { GpImage *bitmap; int x, y, w, h, sx, sy; } Blit;
 static int draw(GpGraphics *g, void *arg)
 {
     Blit *b = arg;
-    int status = GdipDrawImageRectRectI(g, b->bitmap, b->x, b->y, b->w, b->h, b->sx, b->sy, b->w,
-                                        b->h, 2 /* UnitPixel */, NULL, NULL, NULL);
-    flush(g);
-    return status;
+    return GdipDrawImageRectRectI(g, b->bitmap, b->x, b->y, b->w, b->h, b->sx, b->sy, b->w, b->h,
+                                  2 /* UnitPixel */, NULL, NULL, NULL);
 }
 int BitBlt(void *hdc, int x, int y, int w, int h, void *src, int sx, int sy, int rop)
 {
