@@ -82,8 +82,15 @@ Public Class PlayerTests
 
         IO.File.WriteAllText(IO.Path.Combine(Folder, "broken.gm2"), "not a show")
         r = Run({"broken.gm2"})
-        Assert.Equal({"Attenzione è in una versione non riconosciuta."}, r.Messages)
+        Assert.Equal({"Attenzione è in una versione non riconosciuta.", "Errore di caricamento file: broken.gm2"}, r.Messages)
         Assert.Empty(r.Starts)
+
+        ' a show file builds the show's own types and no other
+        ProgramStatus = New gmProgram
+        ProgramStatus.Markers.Add(New Point(1, 2))
+        SaveProgram(IO.Path.Combine(Folder, "foreign.gm2"))
+        r = Run({"foreign.gm2"})
+        Assert.Equal({"Attenzione è in una versione non riconosciuta.", "Errore di caricamento file: foreign.gm2"}, r.Messages)
 
         Show("bad.txt", "#versione 140", "compositionwidth, 800", "compositionheight, 600",
              "volume, 3", "immagine, gone.bmp, 10, 10, 0, Nessuna, 0, 100", "attesa, 100, F, 200")

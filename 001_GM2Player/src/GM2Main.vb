@@ -380,6 +380,7 @@ Module GM2Main
             ErrorCurrent = err.NONE
             ErrorParm = ""
             FlagBreak = False
+            PlayActionsThreadStop = False
             ret = False
 
             ' Assegna il valore "nessun salto", settando al valore nullo
@@ -637,6 +638,22 @@ Module GM2Main
         CurrentProgramFile = f
     End Sub
 
+    ''' <summary>
+    ''' Lets a show or profile file build only the library's own types and the lists and GUIDs that
+    ''' they hold, so that a file from a drive or a CD creates no other object.
+    ''' </summary>
+    Private Class show_binder
+        Inherits Runtime.Serialization.SerializationBinder
+        Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
+            Dim t As Type = GetType(gmProgram).Assembly.GetType(typeName)
+            If t Is Nothing Or New Reflection.AssemblyName(assemblyName).Name <> GetType(gmProgram).Assembly.GetName().Name Then
+                t = Array.Find({GetType(SortedList), GetType(ArrayList), GetType(Guid)}, Function(k) k.FullName = typeName)
+            End If
+            If t Is Nothing Then Throw New Runtime.Serialization.SerializationException(typeName)
+            Return t
+        End Function
+    End Class
+
     Public Function LoadProgram(ByRef f As String, ByVal exec_command As Boolean) As Boolean
         Dim NActions As Integer = 0
         Dim wait_start_time As Double = 0
@@ -667,12 +684,15 @@ Module GM2Main
 
                 ' Crea un formatter
                 Dim mft As New Runtime.Serialization.Formatters.Soap.SoapFormatter
+                mft.Binder = New show_binder
 
                 Try
                     ' Carica la struttura dei dati
                     ProgramStatus = CType(mft.Deserialize(str), gmProgram)
                 Catch ex As Exception
                     MsgBox("Attenzione è in una versione non riconosciuta.", MsgBoxStyle.Information, "Attenzione")
+                    str.Close()
+                    Return False
                 End Try
 
                 str.Close()  'chiude il file
@@ -681,113 +701,118 @@ Module GM2Main
             Case Else    'FORMATI PRECEDENTI TESTUALI
                 file = FreeFile()
                 FileOpen(file, f, OpenMode.Input, OpenAccess.Default, OpenShare.Default)
-                'Verifica versione:
-                exec = LineInput(file)
-                If LCase(FirstOfList(exec, " ")) = "#versione" Then
-                    file_version = Val(exec)
-                Else
-                    FileClose(file)
-                    FileOpen(file, f, OpenMode.Input, OpenAccess.Default, OpenShare.Default)
-                    file_version = 0
-                End If
-                MsgBox("Attenzione, il programma caricato è stato salvato in" & vbCrLf _
-                       & "una versione precedente di Cyvatec. Salvandolo verrà" & vbCrLf _
-                       & "convertito nella nuova versione, non più leggibile con" & vbCrLf _
-                       & "la vecchia versione del programma.", MsgBoxStyle.Information, "Attenzione")
-
-                With ProgramStatus
-                    .SystemGUID = Guid.Empty
-                    .ProgramGUID = Guid.Empty
-                    If file_version = 0 Then
-                        .ModulePath = ""
-                        .ImagePath = ""
-                        .SoundPath = ""
-                        .doFixPath = False
-                    ElseIf file_version < 116 Then
-                        exec = LineInput(file)
-                        .ModulePath = Trim(exec)
-                        exec = LineInput(file)
-                        .ImagePath = Trim(exec)
-                        exec = LineInput(file)
-                        .SoundPath = Trim(exec)
-                        exec = LineInput(file)
-                        ProgramStatus.doFixPath = UCase(Trim(exec)) = "TRUE"
+                Try
+                    'Verifica versione:
+                    exec = LineInput(file)
+                    If LCase(FirstOfList(exec, " ")) = "#versione" Then
+                        file_version = Val(exec)
+                    Else
+                        FileClose(file)
+                        FileOpen(file, f, OpenMode.Input, OpenAccess.Default, OpenShare.Default)
+                        file_version = 0
                     End If
-                    .CompositionWidth = 1024
-                    .CompositionHeight = 768
-                    Do While Not EOF(file)
-                        exec = LineInput(file)   'Gets a line
-                        exec = Trim(exec)
-                        act = Nothing       ' Forza il comando a nessuno per iniziare
-                        If exec <> "" Then  'if isn't an empty line
-                            action = Trim(FirstOfList(exec, ",", "", ""))
-                            Select Case LCase(action)  'and according to it, loads the parameters
-                                Case "compositionheight"
-                                    .CompositionHeight = Val(exec.Trim)
-                                    act = Nothing
-                                Case "compositionwidth"
-                                    .CompositionWidth = Val(exec.Trim)
-                                    act = Nothing
-                                Case "modulepath"
-                                    .ModulePath = Trim(exec)
-                                    act = Nothing
-                                Case "imagepath"
-                                    .ImagePath = Trim(exec)
-                                    act = Nothing
-                                Case "soundpath"
-                                    .SoundPath = Trim(exec)
-                                    act = Nothing
-                                Case "dofixpath"
-                                    .doFixPath = UCase(Trim(exec)) = "TRUE"
-                                    act = Nothing
-                                Case "nulla"
-                                    act = Nothing
-                                Case "attesa"
-                                    act = New actWait()
-                                Case "immagine"
-                                    act = New actImage()
-                                Case "sfondo"
-                                    act = New actBackground()
-                                Case "suona"
-                                    NActions += 1
-                                    act = New actPlay()
-                                Case "etichetta"
-                                    act = New actLabel()
-                                Case "vai_a"
-                                    act = New actGoto()
-                                Case "bottoni"
-                                    act = New actButtons()
-                                Case "esegui"
-                                    act = New actExec()
-                                Case "sipario"
-                                    act = New actCurtain()
-                                Case "minresolution", "maxresolution", "mincolors", "maxcolors"
-                                    ' This command is deprecated and now associated to the config files
-                                    act = Nothing
-                                Case Else
-                                    ShowCursor()
-                                    MsgBox("Comando: " & action & " non supportato.", _
-                                           MsgBoxStyle.Information, "Attenzione")
-                            End Select
+                    MsgBox("Attenzione, il programma caricato è stato salvato in" & vbCrLf _
+                           & "una versione precedente di Cyvatec. Salvandolo verrà" & vbCrLf _
+                           & "convertito nella nuova versione, non più leggibile con" & vbCrLf _
+                           & "la vecchia versione del programma.", MsgBoxStyle.Information, "Attenzione")
 
-
-                            If Not act Is Nothing Then
-                                With act
-                                    .objLoad(exec)
-                                End With
-
-                                If (file_version < 131) And (act.T0 = 0) Then
-                                    act.T0 = wait_start_time
-                                    If (TypeOf act Is actImage) Then act.Delta = 2000
-                                    wait_start_time += act.Delta + 100
-                                End If
-
-                                ' Scrive il comando del programma
-                                .Program.Add(act, act)
-                            End If
+                    With ProgramStatus
+                        .SystemGUID = Guid.Empty
+                        .ProgramGUID = Guid.Empty
+                        If file_version = 0 Then
+                            .ModulePath = ""
+                            .ImagePath = ""
+                            .SoundPath = ""
+                            .doFixPath = False
+                        ElseIf file_version < 116 Then
+                            exec = LineInput(file)
+                            .ModulePath = Trim(exec)
+                            exec = LineInput(file)
+                            .ImagePath = Trim(exec)
+                            exec = LineInput(file)
+                            .SoundPath = Trim(exec)
+                            exec = LineInput(file)
+                            ProgramStatus.doFixPath = UCase(Trim(exec)) = "TRUE"
                         End If
-                    Loop ' fino alla fine del file
-                End With
+                        .CompositionWidth = 1024
+                        .CompositionHeight = 768
+                        Do While Not EOF(file)
+                            exec = LineInput(file)   'Gets a line
+                            exec = Trim(exec)
+                            act = Nothing       ' Forza il comando a nessuno per iniziare
+                            If exec <> "" Then  'if isn't an empty line
+                                action = Trim(FirstOfList(exec, ",", "", ""))
+                                Select Case LCase(action)  'and according to it, loads the parameters
+                                    Case "compositionheight"
+                                        .CompositionHeight = Val(exec.Trim)
+                                        act = Nothing
+                                    Case "compositionwidth"
+                                        .CompositionWidth = Val(exec.Trim)
+                                        act = Nothing
+                                    Case "modulepath"
+                                        .ModulePath = Trim(exec)
+                                        act = Nothing
+                                    Case "imagepath"
+                                        .ImagePath = Trim(exec)
+                                        act = Nothing
+                                    Case "soundpath"
+                                        .SoundPath = Trim(exec)
+                                        act = Nothing
+                                    Case "dofixpath"
+                                        .doFixPath = UCase(Trim(exec)) = "TRUE"
+                                        act = Nothing
+                                    Case "nulla"
+                                        act = Nothing
+                                    Case "attesa"
+                                        act = New actWait()
+                                    Case "immagine"
+                                        act = New actImage()
+                                    Case "sfondo"
+                                        act = New actBackground()
+                                    Case "suona"
+                                        NActions += 1
+                                        act = New actPlay()
+                                    Case "etichetta"
+                                        act = New actLabel()
+                                    Case "vai_a"
+                                        act = New actGoto()
+                                    Case "bottoni"
+                                        act = New actButtons()
+                                    Case "esegui"
+                                        act = New actExec()
+                                    Case "sipario"
+                                        act = New actCurtain()
+                                    Case "minresolution", "maxresolution", "mincolors", "maxcolors"
+                                        ' This command is deprecated and now associated to the config files
+                                        act = Nothing
+                                    Case Else
+                                        ShowCursor()
+                                        MsgBox("Comando: " & action & " non supportato.", _
+                                               MsgBoxStyle.Information, "Attenzione")
+                                End Select
+
+
+                                If Not act Is Nothing Then
+                                    With act
+                                        .objLoad(exec)
+                                    End With
+
+                                    If (file_version < 131) And (act.T0 = 0) Then
+                                        act.T0 = wait_start_time
+                                        If (TypeOf act Is actImage) Then act.Delta = 2000
+                                        wait_start_time += act.Delta + 100
+                                    End If
+
+                                    ' Scrive il comando del programma
+                                    .Program.Add(act, act)
+                                End If
+                            End If
+                        Loop ' fino alla fine del file
+                    End With
+                Catch ex As Exception
+                    FileClose(file)
+                    Return False
+                End Try
                 FileClose(file)
 
                 ModifiedProgramFile = True
@@ -812,6 +837,7 @@ Module GM2Main
         Dim i As Integer
         Dim oact As ProfileAction
         Dim PD As ProfileData
+        mft.Binder = New show_binder
 
         Try
             ' Prova ad aprire il file
@@ -952,7 +978,7 @@ Module GM2Main
                     ExecProgram(tagRunMode.Run, Nothing)
                 End If
             Else
-                MsgBox("Errore di caricamento file: " & cmdArgs(0), MsgBoxStyle.Critical, "Errore")
+                MsgBox("Errore di caricamento file: " & fn, MsgBoxStyle.Critical, "Errore")
             End If
         End If
 
@@ -972,7 +998,8 @@ Module GM2Main
     End Sub
 
     Public Function CheckScreen() As Boolean
-        With Output.CreateGraphics
+        Dim g As Graphics = Output.CreateGraphics
+        With g
             Dim hdc As IntPtr
             Dim cn As String = "Cyvatec 2.0 Player"
             With ProgramStatus
@@ -985,6 +1012,7 @@ Module GM2Main
                               "La visualizzazione potrebbe non corrispondere a quella attesa" & vbCrLf & _
                               "dall'autore. Volete proseguire comunque ?", _
                               MsgBoxStyle.YesNo Or MsgBoxStyle.Information, cn) = MsgBoxResult.No Then
+                        g.Dispose()
                         Return False
                     End If
                 End If
