@@ -132,6 +132,12 @@ Public Class LibraryTests
         Assert.InRange(clock.Elapsed.TotalSeconds, 0.7, 1.2)
         Assert.True(playing.IsComplete())
 
+        ' a sound stopped and removed early plays no more
+        playing.StartPlay(True)
+        playing.Terminate()
+        playing.Play()
+        Assert.True(playing.IsComplete())
+
         Dim play As New actPlay With {.Filename = IO.Path.Combine(Folder, "beep.wav"), .T0 = 1000}
         play.UpdatePlayDuration()
         Assert.Equal({300.0, 1300.0}, {play.Delta, play.T1})

@@ -117,6 +117,7 @@ Public Class PlayerTests
     <InlineData("Conica, 100, 75, 10, 5, 0, F")>
     <InlineData("Circolare, 100, 75, 10, 5, F")>
     <InlineData("Rettangolare, 10, 5, T")>
+    <InlineData("Rettangolare, 1, 5, T")>
     <InlineData("Sipario, 10, 5, 2")>
     <InlineData("Dissolvenza, 10, 5")>
     <InlineData("Spinta, 10, 5, 3")>
@@ -128,7 +129,8 @@ Public Class PlayerTests
         Dim r As Result = Run({"transition.txt"}, hook:=AddressOf SeePicture)
 
         Assert.Equal(Whole, r.Seen)
-        If transition <> "Nessuna" Then Assert.InRange(r.Lengths(1), 300, 600)
+        ' ten steps spread over the delta; fewer than two draw the picture at once
+        If transition.Contains(", 10, ") Then Assert.InRange(r.Lengths(1), 300, 600)
     End Sub
 
     <Fact> Public Sub JumpsForwardAndBackToLabels()

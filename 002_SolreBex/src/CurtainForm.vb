@@ -8,7 +8,7 @@ Public Class CurtainForm
     Private Sub Curtain_Paint(ByVal eventSender As System.Object, ByVal eventArgs As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
         Dim g As Graphics
         If CurtainImageLoaded Then
-            g = CreateGraphics
+            g = eventArgs.Graphics
             g.DrawImage(backpicture.Image, New RectangleF(0, 0, Width, Height))
         End If
     End Sub

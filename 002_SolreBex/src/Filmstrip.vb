@@ -106,10 +106,11 @@ Public Class Filmstrip
         ' df1 and df2 are how far this render and the next are from the slot. Only the closer one
         ' is written, so each slot takes the render nearest its time.
         df1 = FilmstripTimings(FilmstripTimingsSaveCount) - tframe
-        If FilmstripTimingsCount < FilmstripTimingsMax Then
+        If FilmstripTimingsSaveCount + 1 < FilmstripTimingsCount Then
             df2 = FilmstripTimings(FilmstripTimingsSaveCount + 1) - tframe
         Else
-            df2 = df1
+            ' The last render has no next one to lose the slot to.
+            df2 = Integer.MaxValue
         End If
         If Math.Abs(df1) < Math.Abs(df2) Then
             ' Fill gap between last timing and this one with copies of last frame

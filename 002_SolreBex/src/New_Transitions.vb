@@ -206,7 +206,7 @@ End Class
             If wait_step() Then Exit For
         Next
         ' immagine completa
-        API.BitBlt(newHdc, X, Y, X + W, Y + H, newHmemDC, 0, 0, API.SRCCOPY)
+        API.BitBlt(newHdc, X, Y, W, H, newHmemDC, 0, 0, API.SRCCOPY)
         ' dealloca
         API.SelectObject(newHmemDC, oldDCBitmap)
         ' The original bitmap was selected back just above, so the DC can be deleted and hBmp
@@ -449,6 +449,8 @@ End Class
         ' Draws the full image whatever step the loop reached, including after an early exit from
         ' wait_step.
         myDest.DrawImage(Source, X, Y, W, H)
+        gC.Dispose()
+        g.Dispose()
         dImgC.Dispose()
         dImgC = Nothing
         dImg.Dispose()

@@ -54,6 +54,7 @@
                 ' For example, 3.25 s gives delta 3250 ms, and t1 moves with it.
                 m_delta = .GetDuration * 1000 '.GetDuration=sec -> m_delta=ms
                 m_t1 = m_t0 + m_delta
+                .Dispose()
             End With
             pobj = Nothing
         End If

@@ -79,15 +79,15 @@ Imports System.Windows.Forms
                         End If
                     End If
                 Loop
-                ' Restores the cursor that was saved before the hand cursor was shown.
-                If wStopOnClick Then
-                    CommonData.Output.Cursor = ptrdefcur
-                    Utilities.HideCursor()
-                End If
             Else
                 Do While API.GetTickCount() < t2
                     'respira
                 Loop
+            End If
+            ' Restores the cursor that was saved before the hand cursor was shown.
+            If wStopOnClick Then
+                CommonData.Output.Cursor = ptrdefcur
+                Utilities.HideCursor()
             End If
         End If
         stop_timer()

@@ -33,6 +33,7 @@ Friend Class clsDShowControl
             ' Clear global variables
             If Not (m_objBasicAudio Is Nothing) Then m_objBasicAudio = Nothing
             If Not (m_objBasicVideo Is Nothing) Then m_objBasicVideo = Nothing
+            If Not (m_objMediaEvent Is Nothing) Then m_objMediaEvent = Nothing
             If Not (m_objMediaControl Is Nothing) Then m_objMediaControl = Nothing
             If Not (m_objMediaPosition Is Nothing) Then m_objMediaPosition = Nothing
         Catch ex As Exception

@@ -186,7 +186,7 @@ Imports System.Drawing
     End Select
     ' Paints complete source image on destination to prevent any difference
     ' due compute error
-    API.BitBlt(hDestDC, X, Y, X + W, Y + H, hSourceDC, 0, 0, CommonData.tagAPI_ROP.SRCCOPY)
+    API.BitBlt(hDestDC, X, Y, W, H, hSourceDC, 0, 0, CommonData.tagAPI_ROP.SRCCOPY)
     ' we will erase all API stuffs to clean memory
     API.SelectObject(hSourceDC, hOldSourceBitmap)
     API.DeleteDC(hSourceDC)

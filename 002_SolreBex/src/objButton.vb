@@ -166,8 +166,9 @@ Public Class objButton
             End If
             '
             For a = 0 To 3
-                ' After this only the references are gone, and LoadImages must run again
-                ' before painting.
+                ' After this the images are disposed, and LoadImages must run again before
+                ' painting.
+                If Not imgImages(a) Is Nothing Then imgImages(a).Dispose()
                 imgImages(a) = Nothing
             Next a
         End If
