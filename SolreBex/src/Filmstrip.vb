@@ -61,14 +61,14 @@ Public Class Filmstrip
             FilmstripTimings(i) = FilmstripTimings(i) - t0
         Next
     End Sub
-    Public Shared Sub filmstrip_set(ByRef fps As Double, ByRef prefix As String, ByRef path As String, ByRef Format_Renamed As Short, ByRef Quality As Short)
+    Public Shared Sub filmstrip_set(ByRef fps As Double, ByRef prefix As String, ByRef path As String, ByRef FrameFormat As Short, ByRef Quality As Short)
         ' Frame period in ms, for example 25 fps gives 40. fps must be positive.
         FilmstripFramePeriod = 1000.0 / fps
         FilmstripPrefix = prefix
         FilmstripPath = path
         ' Ensures a trailing separator ("\" on Windows) so file names can be appended directly.
         If Right(FilmstripPath, 1) <> IO.Path.DirectorySeparatorChar Then FilmstripPath = FilmstripPath & IO.Path.DirectorySeparatorChar
-        FilmstripFormat = Format_Renamed
+        FilmstripFormat = FrameFormat
         FilmstripQuality = Quality
     End Sub
     Public Shared Sub filmstrip_fillgap(ByRef frame_t As Integer)

@@ -145,7 +145,7 @@ End Class
 
     Public Overrides Function Exec(ByRef Dest As PictureBox, ByRef X As Integer, ByRef Y As Integer, ByRef W As Integer, ByRef H As Integer, ByRef Source As System.Drawing.Image, ByVal Delta As Double) As Boolean
         Dim RetVal As Boolean = False
-        Dim trX As Double, foo As Double, bar As Double
+        Dim trX As Double, hBandHeight As Double, vBandHeight As Double
         Dim myDest As Graphics
         myDest = Dest.CreateGraphics()
         If MyBase.trSteps < 2 Then
@@ -186,17 +186,17 @@ End Class
             ' the centre instead of inward.
             hDCA = -hDCA : vDCA = -vDCA     ' < ha più senso
         End If
-        Dim aa As Integer
+        Dim i As Integer
         ' The loop runs trSteps+1 times, covering both the start and the end position.
-        For aa = 0 To trSteps
+        For i = 0 To trSteps
             delH = hDC1 - hDC0 + trX
             delV = lh - hDC0 + trX
-            foo = vDC1 - vDC0 + trX
-            bar = lv - vDC0 + trX
-            API.BitBlt(newHdc, X + hDC0, Y + vDC0, delH, foo, newHmemDC, hDC0, vDC0, API.SRCCOPY)
-            API.BitBlt(newHdc, X + hDC1, Y + vDC0, delV, bar, newHmemDC, hDC1, vDC0, API.SRCCOPY)
-            API.BitBlt(newHdc, X + lh, Y + lv, delH, foo, newHmemDC, lh, lv, API.SRCCOPY)
-            API.BitBlt(newHdc, X + hDC0, Y + vDC1, delV, bar, newHmemDC, hDC0, vDC1, API.SRCCOPY)
+            hBandHeight = vDC1 - vDC0 + trX
+            vBandHeight = lv - vDC0 + trX
+            API.BitBlt(newHdc, X + hDC0, Y + vDC0, delH, hBandHeight, newHmemDC, hDC0, vDC0, API.SRCCOPY)
+            API.BitBlt(newHdc, X + hDC1, Y + vDC0, delV, vBandHeight, newHmemDC, hDC1, vDC0, API.SRCCOPY)
+            API.BitBlt(newHdc, X + lh, Y + lv, delH, hBandHeight, newHmemDC, lh, lv, API.SRCCOPY)
+            API.BitBlt(newHdc, X + hDC0, Y + vDC1, delV, vBandHeight, newHmemDC, hDC0, vDC1, API.SRCCOPY)
             hDC0 = hDC0 + hDCA : hDC1 = hDC1 - hDCA : lh = lh + hDCA
             vDC0 = vDC0 + vDCA : vDC1 = vDC1 + vDCA : lv = lv - vDCA
             If RunMode = tagRunMode.FilmstripProfile Then Filmstrip.filmstrip_add()

@@ -113,7 +113,7 @@ Public Class actImage
     Public Overrides Sub objLoad(ByRef ParmString As String)
         Dim ifo As actImage
         Dim itr As Object
-        Dim tROperation As String
+        Dim trName As String
 
         ' Fields are read left to right: file, X, Y, a discarded field, transition name, the
         ' transition's own fields, t0, delta.
@@ -122,22 +122,22 @@ Public Class actImage
         ifo.imgX0 = CInt(Val(Utilities.FirstOfList(ParmString)))
         ifo.imgY0 = CInt(Val(Utilities.FirstOfList(ParmString)))
         Utilities.FirstOfList(ParmString, ",") 'scarta parametro di transizione
-        tROperation = Utilities.FirstOfList(ParmString)
-        If tROperation = "Nessuna" Then
+        trName = Utilities.FirstOfList(ParmString)
+        If trName = "Nessuna" Then
             itr = New clsTrNull()
-        ElseIf tROperation = "Lineare" Then
+        ElseIf trName = "Lineare" Then
             itr = New clsTrLine()
-        ElseIf tROperation = "Conica" Then
+        ElseIf trName = "Conica" Then
             itr = New clsTrCone()
-        ElseIf tROperation = "Circolare" Then
+        ElseIf trName = "Circolare" Then
             itr = New clsTrCircle()
-        ElseIf tROperation = "Rettangolare" Then
+        ElseIf trName = "Rettangolare" Then
             itr = New clsTrRect()
-        ElseIf tROperation = "Sipario" Then
+        ElseIf trName = "Sipario" Then
             itr = New clsTrCurtain()
-        ElseIf tROperation = "Dissolvenza" Then
+        ElseIf trName = "Dissolvenza" Then
             itr = New clsTrFade()
-        ElseIf tROperation = "Spinta" Then
+        ElseIf trName = "Spinta" Then
             itr = New clsTrPush()
         Else
             ' An unknown transition name ends loading here. The old transition, t0 and delta stay

@@ -117,7 +117,7 @@ Public Class clsTrCircle
         Dim stepRadius As Double
         Dim stepAcc, stepAccFinal, stepIncr As Double
         Dim xc, yc As Integer
-        Dim orhi As Boolean = False
+        Dim RetVal As Boolean = False
         Dim g As Drawing.Graphics
         '
         g = Dest.CreateGraphics
@@ -245,10 +245,10 @@ Public Class clsTrCircle
         '
         If RunMode = tagRunMode.FilmstripProfile Then Filmstrip.filmstrip_add()
         If RunMode = tagRunMode.FilmstripSave Then Filmstrip.filmstrip_save()
-        orhi = transition_time_ended()
+        RetVal = transition_time_ended()
         System.Windows.Forms.Application.DoEvents()
         '
-        Return orhi
+        Return RetVal
         '
     End Function
 

@@ -181,21 +181,21 @@ Public Class objButton
         ' Index ranges from 0 to 3, and an empty slot draws nothing. Output must be a
         ' PictureBox.
         If imgImages(Index) Is Nothing Then Exit Sub
-        Dim a As Drawing.Graphics = DirectCast(Output, PictureBox).CreateGraphics()
-        a.DrawImage(imgImages(Index), imgX0, imgY0, imgImages(Index).Width, imgImages(Index).Height)
-        a.Dispose()
+        Dim g As Drawing.Graphics = DirectCast(Output, PictureBox).CreateGraphics()
+        g.DrawImage(imgImages(Index), imgX0, imgY0, imgImages(Index).Width, imgImages(Index).Height)
+        g.Dispose()
     End Sub
 
     ' check if x,y is inside button rectangle
     ' ---------------------------------------
     Public Function CheckHit(ByRef x As Integer, ByRef y As Integer) As Boolean
-        Dim orhi As Boolean = True
+        Dim hit As Boolean = True
         ' Until image 0 is loaded every point counts as a hit. Points on the edges count as
         ' inside.
         If Not imgImages(0) Is Nothing Then
-            orhi = ((x >= imgX0) And (x <= imgX1) And (y >= imgY0) And (y <= imgY1))
+            hit = ((x >= imgX0) And (x <= imgX1) And (y >= imgY0) And (y <= imgY1))
         End If
-        Return orhi
+        Return hit
     End Function
 
 End Class
