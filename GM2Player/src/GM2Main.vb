@@ -444,7 +444,7 @@ Module GM2Main
 
                         ' Questo comando è l'unico in grado di impostare anomalie
                         ' di errore e di chiamaree un "Goto"
-                        CType(act, Object).Exec()
+                        act.Exec()
 
                         If ErrorCurrent <> err.NONE Then
                             PlayActionsThreadStop = True
@@ -665,8 +665,6 @@ Module GM2Main
         Dim file_version As Short
 
         'RESET ALLA CONFIGURAZIONE INIZIALE
-        ProgramStatus.Program.Clear()
-        ProgramStatus.LabelPool.Clear()
         ProgramStatus.Program.Clear()
         ProgramStatus.LabelPool.Clear()
         ProgramStatus.Markers.Clear()

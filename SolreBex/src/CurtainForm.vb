@@ -6,10 +6,8 @@ Public Class CurtainForm
     ''' CurtainImageLoaded is set.
     ''' </summary>
     Private Sub Curtain_Paint(ByVal eventSender As System.Object, ByVal eventArgs As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
-        Dim g As Graphics
         If CurtainImageLoaded Then
-            g = eventArgs.Graphics
-            g.DrawImage(backpicture.Image, New RectangleF(0, 0, Width, Height))
+            eventArgs.Graphics.DrawImage(backpicture.Image, New RectangleF(0, 0, Width, Height))
         End If
     End Sub
 

@@ -79,7 +79,7 @@ Public Class Filmstrip
         ' 200 and period 40: (200-80-1)/40 = 2.975, so 2 copies fill the slots at 120 and 160. The
         ' -1 keeps the slot at 200 from being copied too. Before the first frame the result is -1,
         ' so nothing is copied.
-        nframes = Int(CDbl((frame_t - FilmstripLastFrameT - 1) / FilmstripFramePeriod))
+        nframes = Int((frame_t - FilmstripLastFrameT - 1) / FilmstripFramePeriod)
         If FilmstripFormat = 0 Then
             fileest = ".jpg"
         Else
@@ -101,7 +101,7 @@ Public Class Filmstrip
         ' a period boundary; for example, a timing of 130 with period 40 gives 120.
         tframe = FilmstripFramePeriod * FilmstripFrameCount
         If FilmstripTimings(FilmstripTimingsSaveCount) > tframe Then
-            tframe = Int(CDbl(FilmstripTimings(FilmstripTimingsSaveCount) / FilmstripFramePeriod)) * FilmstripFramePeriod
+            tframe = Int(FilmstripTimings(FilmstripTimingsSaveCount) / FilmstripFramePeriod) * FilmstripFramePeriod
         End If
         ' df1 and df2 are how far this render and the next are from the slot. Only the closer one
         ' is written, so each slot takes the render nearest its time.

@@ -125,11 +125,9 @@ End Class
     ''' example "10,-2,5,7,T" gives 10 steps, waits 5 and 7, direction T.
     ''' </summary>
     Public Overrides Sub objLoad(ByRef ParmString As String)
-        Dim w As String
         Dim lenx As Integer, i As Integer
         MyBase.trSteps = Val(FirstOfList(ParmString, ",", "", ""))
-        w = FirstOfList(ParmString, ",", "", "")
-        lenx = Val(w)
+        lenx = Val(FirstOfList(ParmString, ",", "", ""))
         If lenx >= 0 Then
             MyBase.trWait(0) = lenx
             MyBase.trWait(1) = lenx
@@ -313,11 +311,9 @@ End Class
         Print(ff, "Spinta," & Str(MyBase.trSteps) & ",-2," & Str(MyBase.trWait(0)) & "," & Str(MyBase.trWait(1)) & "," & Str(Me.trDir))
     End Sub
     Public Overrides Sub objLoad(ByRef ParmString As String)
-        Dim w As String
         Dim lenx As Integer, i As Integer
         MyBase.trSteps = Val(FirstOfList(ParmString, ",", "", ""))
-        w = FirstOfList(ParmString, ",", "", "")
-        lenx = Val(w)
+        lenx = Val(FirstOfList(ParmString, ",", "", ""))
         If lenx >= 0 Then
             MyBase.trWait(0) = lenx
             MyBase.trWait(1) = lenx
@@ -381,7 +377,7 @@ End Class
         ' drawing fails while an HDC is held.
         gC.ReleaseHdc(srcHdc)
         myDest.ReleaseHdc(destHdc)
-        Dim Hpassi As Double, vpassi As Double, hTot As Double, vTot As Double
+        Dim hpassi As Double, vpassi As Double, hTot As Double, vTot As Double
         Dim i As Integer
         ' A direction outside 0 to 3 matches no case, so no animation runs and only the final draw
         ' below shows the image.

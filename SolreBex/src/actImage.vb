@@ -44,7 +44,7 @@ Public Class actImage
             If Not (imgTransition Is Nothing) Then
                 ' The transition name is resolved at run time through late binding on the stored
                 ' object.
-                Return String.Format("{0:###0},{1:###0} - {2}", imgX0, imgY0, CType(imgTransition, Object).TransitionName)
+                Return String.Format("{0:###0},{1:###0} - {2}", imgX0, imgY0, imgTransition.TransitionName)
             Else
                 Return String.Format("{0:###0},{1:###0} - <void>", imgX0, imgY0)
             End If
@@ -111,16 +111,14 @@ Public Class actImage
     ''' </summary>
     ''' <param name="ParmString">Parametro TEMP corrispondente a tutta la stringa di testo da analizzare</param>
     Public Overrides Sub objLoad(ByRef ParmString As String)
-        Dim ifo As actImage
         Dim itr As Object
         Dim trName As String
 
         ' Fields are read left to right: file, X, Y, a discarded field, transition name, the
         ' transition's own fields, t0, delta.
         Filename = Utilities.FirstOfList(ParmString)
-        ifo = Me
-        ifo.imgX0 = CInt(Val(Utilities.FirstOfList(ParmString)))
-        ifo.imgY0 = CInt(Val(Utilities.FirstOfList(ParmString)))
+        imgX0 = CInt(Val(Utilities.FirstOfList(ParmString)))
+        imgY0 = CInt(Val(Utilities.FirstOfList(ParmString)))
         Utilities.FirstOfList(ParmString, ",") 'scarta parametro di transizione
         trName = Utilities.FirstOfList(ParmString)
         If trName = "Nessuna" Then
@@ -148,8 +146,8 @@ Public Class actImage
         ' because they follow it on the line.
         itr.objLoad(ParmString)
         imgTransition = itr
-        ifo.m_t0 = Val(Utilities.FirstOfList(ParmString))
-        ifo.m_delta = Val(Utilities.FirstOfList(ParmString))
+        m_t0 = Val(Utilities.FirstOfList(ParmString))
+        m_delta = Val(Utilities.FirstOfList(ParmString))
         ' For example, t0 1500 and delta 800 give t1 2300.
         m_t1 = m_t0 + m_delta
     End Sub
@@ -262,7 +260,7 @@ Public Class actImage
         If DoTransition Then
             ' Delta (ms) is passed so the transition can span the action's duration. In Run mode,
             ' Preempted is then replaced by the clock check at the end.
-            Preempted = CType(imgTransition, Object).Exec(Output, imgX0, imgY0, imgImage.Width, imgImage.Height, imgImage, Delta)
+            Preempted = imgTransition.Exec(Output, imgX0, imgY0, imgImage.Width, imgImage.Height, imgImage, Delta)
         Else
             ' Output can be an off-screen Bitmap or a control. In either case a Graphics is
             ' created here and disposed after drawing.
@@ -271,7 +269,7 @@ Public Class actImage
             Else
                 op = Output.CreateGraphics()
             End If
-            op.DrawImage(CType(imgImage, Image), imgX0, imgY0, imgImage.Width, imgImage.Height)
+            op.DrawImage(imgImage, imgX0, imgY0, imgImage.Width, imgImage.Height)
             op.Dispose()
             If RunMode = tagRunMode.FilmstripProfile Then Filmstrip.filmstrip_add()
             If RunMode = tagRunMode.FilmstripSave Then Filmstrip.filmstrip_save()

@@ -58,14 +58,12 @@ Public Class clsTrCircle
     '
     Public Sub Clone(ByRef FromObject As clsTrCircle)
         ' copy base class stuff
-        Dim obj1 As clsTransition = FromObject : MyBase.Clone(obj1)
-        Dim obj2 As clsTrCircle = FromObject
-        With obj2
+        MyBase.Clone(FromObject)
+        With FromObject
             trX0 = .X0
             trY0 = .Y0
             trDir = .Direction
         End With
-        obj2 = Nothing
     End Sub
 
     '
@@ -75,15 +73,14 @@ Public Class clsTrCircle
         ' The record holds the name, X0, Y0, steps, -2, both waits and T or F. The -2 tells
         ' objLoad that two wait values follow. Str gives non-negative numbers a leading space,
         ' which Val skips.
-        Dim ff1 As Integer = ff
         ' save all non-default stuff
-        Print(ff1, "Circolare," & _
+        Print(ff, "Circolare," & _
            Str(trX0) & "," & _
            Str(trY0) & "," & _
            Str(trSteps) & ",-2," & _
            Str(trWait(0)) & "," & _
            Str(trWait(1)) & "," & _
-           CStr(IIf(trDir, "T", "F")))
+           IIf(trDir, "T", "F"))
     End Sub
 
     '

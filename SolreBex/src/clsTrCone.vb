@@ -64,7 +64,7 @@ Imports System.Drawing
   End Property
 
   Public Sub Clone(ByRef FromObject As clsTrCone)
-    MyBase.Clone(CType(FromObject, clsTransition))
+    MyBase.Clone(FromObject)
     With FromObject
       trX0 = .X0
       trY0 = .Y0

@@ -34,7 +34,7 @@ Imports System.Drawing
   End Sub
 
   Sub Clone(ByRef FromObject As clsTrCurtain)
-    MyBase.Clone(CType(FromObject, clsTransition))
+    MyBase.Clone(FromObject)
     trDir = FromObject.Direction
   End Sub
 
@@ -124,7 +124,7 @@ Imports System.Drawing
       Case curtainDir.curtHorOut
         ' Example: W=400 and 20 steps give 10-pixel strips. The first strips start at 190 and 200
         ' and then move outward. The loop runs trSteps+1 times.
-        StCurt = CDbl(W) / CDbl((2 * trSteps))
+        StCurt = W / (2 * trSteps)
         X2 = W / 2 - StCurt            ' Minus
         EndCurt = W / 2            ' Plus
         For i As Integer = 0 To trSteps
@@ -139,7 +139,7 @@ Imports System.Drawing
         'Horizontal directed curtain
       Case curtainDir.curtHorIn
         ' Here the strips start at both edges and move toward the middle.
-        StCurt = CDbl(W) / CDbl((2 * trSteps))
+        StCurt = W / (2 * trSteps)
         X2 = 0            ' Minus
         EndCurt = W - StCurt      ' Plus
         For i As Integer = 0 To trSteps
@@ -155,7 +155,7 @@ Imports System.Drawing
       Case curtainDir.curtVertOut
         ' Same as the horizontal case but on rows. Example: H=300 and 15 steps give 10-row strips
         ' starting at 140 and 150.
-        StCurt = CDbl(H) / CDbl((2 * trSteps))
+        StCurt = H / (2 * trSteps)
         Y2 = H / 2 - StCurt            ' Minus
         EndCurt = H / 2            ' Plus
         For i As Integer = 0 To trSteps
@@ -171,7 +171,7 @@ Imports System.Drawing
       Case curtainDir.curtVertIn
         ' This case uses no one-pixel overlap. Each strip is exactly CInt(StCurt) rows tall.
         StStep = 0
-        StCurt = CDbl(H) / CDbl((2 * trSteps))
+        StCurt = H / (2 * trSteps)
         Y2 = 0            ' Minus
         EndCurt = H - StCurt      ' Plus
         For i As Integer = 0 To trSteps

@@ -46,19 +46,17 @@ Public Class objButton
     Public Sub Clone(ByRef FromObject As objButton)
         Dim n As Short
         ' values
-        Dim orhi As objButton = FromObject
         ' Images and the hit corners are not copied, so LoadImages must run on the copy before
         ' painting or hit tests.
-        Me.imgX0 = orhi.X0
-        Me.imgY0 = orhi.Y0
-        Me.lblName = orhi.LabelName
+        Me.imgX0 = FromObject.X0
+        Me.imgY0 = FromObject.Y0
+        Me.lblName = FromObject.LabelName
         ' images
         For n = 0 To 2
-            ' orhi(n) goes through the Filename getter, so with doFixPath set the copy stores
+            ' FromObject(n) goes through the Filename getter, so with doFixPath set the copy stores
             ' the path already passed through FixPath.
-            Me.imgName(n) = orhi(n)
+            Me.imgName(n) = FromObject(n)
         Next n
-        orhi = Nothing
     End Sub
 
     ' X0
