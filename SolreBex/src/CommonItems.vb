@@ -88,7 +88,7 @@ Public Module CommonData
         Abort = 5
     End Enum
     ''' <summary>
-    ''' BREAK (2) is the value the output and curtain forms store on Escape.
+    ''' BREAK is the value the output and curtain forms store on Escape.
     ''' </summary>
     Public Enum err As Integer
         NONE = 0

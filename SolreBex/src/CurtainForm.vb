@@ -16,7 +16,7 @@ Public Class CurtainForm
         ' Escape requests a break and records err.BREAK.
         If KeyAscii = Keys.Escape Then
             FlagBreak = True
-            ErrorCurrent = 2
+            ErrorCurrent = err.BREAK
         End If
         eventArgs.KeyChar = Chr(KeyAscii)
         If KeyAscii = 0 Then

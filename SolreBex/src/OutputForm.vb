@@ -18,7 +18,7 @@ Public Class OutputForm
         Select Case KeyAscii
             Case Keys.Escape
                 FlagBreak = True
-                ErrorCurrent = 2
+                ErrorCurrent = err.BREAK
             Case Else
                 Output_Click(Me, New System.EventArgs())
         End Select

@@ -205,16 +205,16 @@ Public Class clsTrCircle
             ' create region
             hrgn = CreateEllipticRgn(xc - CInt(stepAcc), yc - CInt(stepAcc), xc + CInt(stepAcc), yc + CInt(stepAcc))
             If trDir Then
-                ' CombineRgn mode 4 is RGN_DIFF. Each step keeps only the ring between the old
-                ' and new circles, so pixels already copied are not blitted again.
-                CombineRgn(hrgn2, hrgn2, hrgn, 4)
+                ' Each step keeps only the ring between the old and new circles, so pixels
+                ' already copied are not blitted again.
+                CombineRgn(hrgn2, hrgn2, hrgn, RGN_DIFF)
             Else
-                CombineRgn(hrgn2, hrgn, hrgn2, 4)
+                CombineRgn(hrgn2, hrgn, hrgn2, RGN_DIFF)
             End If
             ' select region and clear delta
             SelectClipRgn(hdc, hrgn2)
             '
-            BitBlt(hdc, X0, Y0, X0 + W, Y0 + H, hdccmp, 0, 0, &HCC0020)
+            BitBlt(hdc, X0, Y0, X0 + W, Y0 + H, hdccmp, 0, 0, SRCCOPY)
             ' Clipping is removed before the region is deleted.
             SelectClipRgn(hdc, IntPtr.Zero)
             ' The new circle becomes the old one for the next step's difference.
@@ -229,7 +229,7 @@ Public Class clsTrCircle
         '
         DeleteObject(hrgn)
         ' copy new background (resets delta offset)
-        BitBlt(hdc, X0, Y0, X0 + W, Y0 + H, hdccmp, 0, 0, &HCC0020)
+        BitBlt(hdc, X0, Y0, X0 + W, Y0 + H, hdccmp, 0, 0, SRCCOPY)
         '
         SelectObject(hdccmp, holdbm)
         ' The full copy above leaves the whole picture in place even when the loop stopped

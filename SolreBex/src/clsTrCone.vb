@@ -225,9 +225,9 @@ Imports System.Drawing
       dAngle += AngleStepSize
       sPoint(2).x = CInt(X1 + (Math.Cos(dAngle) * dRadius))
       sPoint(2).y = CInt(Y1 + (Math.Sin(dAngle) * dRadius))
-      ' Three points, fill mode 1. The region can be deleted right after it is selected because
-      ' SelectClipRgn keeps its own copy.
-      MyRgn = API.CreatePolygonRgn(sPoint(0), 3, 1)
+      ' Three points. The region can be deleted right after it is selected because SelectClipRgn
+      ' keeps its own copy.
+      MyRgn = API.CreatePolygonRgn(sPoint(0), 3, API.ALTERNATE)
       API.SelectClipRgn(hDestDC, MyRgn)
       API.BitBlt(hDestDC, X, Y, X + W, Y + H, hSourceDC, 0, 0, CommonData.tagAPI_ROP.SRCCOPY)
       API.DeleteObject(MyRgn)
